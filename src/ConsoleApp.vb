@@ -640,7 +640,7 @@ Module ConsoleApp
             IO.Directory.CreateDirectory(directory)
         End If
 
-        Dim filePath As String = directory + "\\Export.txt"
+        Dim filePath As String = IO.Path.Combine(directory, "Export.txt")
         Dim sb As New System.Text.StringBuilder(100)
 
         Dim data As TestCases = testCasesBO.ReadAllForExport(session)
@@ -748,7 +748,7 @@ Module ConsoleApp
                 IO.Directory.CreateDirectory(directory)
             End If
 
-            Dim filePath As String = directory + "\\" + String.Format("{0:0000}_{1:00}_{2:00}_{3:00}_{4:00}_{5:00}.xml", currentDate.Year, currentDate.Month, currentDate.Day, currentDate.Hour, currentDate.Minute, currentDate.Second)
+            Dim filePath As String = IO.Path.Combine(directory, String.Format("{0:0000}_{1:00}_{2:00}_{3:00}_{4:00}_{5:00}.xml", currentDate.Year, currentDate.Month, currentDate.Day, currentDate.Hour, currentDate.Minute, currentDate.Second))
             instrumentationResultsDataSet.WriteXml(filePath)
         End If
         Console.WriteLine("Logging results finished")
