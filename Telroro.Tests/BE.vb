@@ -1,7 +1,7 @@
 Namespace BE
 
     ''' <summary>A typed table keyed by its Guid column GID, with rows of type TRow.</summary>
-    Public Class GIDTable(Of TRow As DataRow)
+    Public Class GIDTable(Of TRow As GIDRow)
         Inherits DataTable
 
         Public Sub New(ByVal name As String, ByVal ParamArray columns() As DataColumn)
@@ -24,6 +24,21 @@ Namespace BE
         End Function
     End Class
 
+    ''' <summary>A row of a GIDTable.</summary>
+    Public Class GIDRow
+        Inherits DataRow
+
+        Public Sub New(ByVal builder As DataRowBuilder)
+            MyBase.New(builder)
+        End Sub
+
+        Public ReadOnly Property GID As Guid
+            Get
+                Return CType(Me("GID"), Guid)
+            End Get
+        End Property
+    End Class
+
     ''' <summary>Typed DataSet of one or more test lists with their items.</summary>
     Public Class Lists
         Inherits DataSet
@@ -39,17 +54,11 @@ Namespace BE
         End Sub
 
         Public Class ListsRow
-            Inherits DataRow
+            Inherits GIDRow
 
             Public Sub New(ByVal builder As DataRowBuilder)
                 MyBase.New(builder)
             End Sub
-
-            Public ReadOnly Property GID As Guid
-                Get
-                    Return CType(Me("GID"), Guid)
-                End Get
-            End Property
 
             Public ReadOnly Property Name As String
                 Get
@@ -67,17 +76,11 @@ Namespace BE
         End Class
 
         Public Class ListItemsRow
-            Inherits DataRow
+            Inherits GIDRow
 
             Public Sub New(ByVal builder As DataRowBuilder)
                 MyBase.New(builder)
             End Sub
-
-            Public ReadOnly Property GID As Guid
-                Get
-                    Return CType(Me("GID"), Guid)
-                End Get
-            End Property
 
             Public ReadOnly Property fTestCaseGID As Guid
                 Get
@@ -113,17 +116,11 @@ Namespace BE
         End Sub
 
         Public Class TestCasesRow
-            Inherits DataRow
+            Inherits GIDRow
 
             Public Sub New(ByVal builder As DataRowBuilder)
                 MyBase.New(builder)
             End Sub
-
-            Public ReadOnly Property GID As Guid
-                Get
-                    Return CType(Me("GID"), Guid)
-                End Get
-            End Property
 
             Public ReadOnly Property _Namespace As String
                 Get

@@ -55,14 +55,16 @@ Namespace BLL
         Implements IBLL.TestCases
 
         Public Function Read(ByVal session As ESSession, ByVal testCaseGID As Guid) As BE.TestCases Implements IBLL.TestCases.Read
-            Dim result As New BE.TestCases()
-            Import(session.Database.Tables("TestCases"), result._TestCases, Function(row) testCaseGID.Equals(row("GID")))
-            Return result
+            Return Read(session, Function(row) testCaseGID.Equals(row("GID")))
         End Function
 
         Public Function ReadAllForExport(ByVal session As ESSession) As BE.TestCases Implements IBLL.TestCases.ReadAllForExport
+            Return Read(session, Function(row) True)
+        End Function
+
+        Private Shared Function Read(ByVal session As ESSession, ByVal predicate As Func(Of DataRow, Boolean)) As BE.TestCases
             Dim result As New BE.TestCases()
-            Import(session.Database.Tables("TestCases"), result._TestCases, Function(row) True)
+            Import(session.Database.Tables("TestCases"), result._TestCases, predicate)
             Return result
         End Function
     End Class
