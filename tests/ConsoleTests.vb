@@ -52,9 +52,12 @@ Public Class ConsoleTests
             End Get
         End Property
 
-        ''' <summary>Presses Enter, waits for the end, checks that no app server process is left; gives the exit code.</summary>
-        Public Function Finish() As Integer
+        Public Sub PressEnter()
             process.StandardInput.WriteLine()
+        End Sub
+
+        ''' <summary>Waits for the end, checks that no app server process is left; gives the exit code.</summary>
+        Public Function Finish() As Integer
             Assert.True(process.WaitForExit(180000), Output)
             Assert.Empty(Process.GetProcessesByName("ES32Server"))
             Assert.Empty(Process.GetProcessesByName("ESSessionSrvConsole.exe"))
@@ -77,6 +80,7 @@ Public Class ConsoleTests
         Assert.Contains("*** Attach debugger ***", console.Output)
         Assert.DoesNotContain("Starting Application Server", console.Output)
 
+        console.PressEnter()
         Assert.Equal(0, console.Finish())
         Assert.Contains("Application Server stopped", console.Output)
     End Sub
