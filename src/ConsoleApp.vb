@@ -755,9 +755,9 @@ Module ConsoleApp
     End Sub
 
     Public Sub SendNotifications()
-        ' Mail is sent only when both /list and /tomail are given. /frommail is optional and
-        ' defaults to an empty sender.
-        If (listOption Is Nothing OrElse tomailOption Is Nothing) Then
+        ' Mail is sent only when both /list and /tomail are given and the list was run.
+        ' /frommail is optional and defaults to an empty sender.
+        If (listOption Is Nothing OrElse tomailOption Is Nothing OrElse listExceptions Is Nothing) Then
             Exit Sub
         End If
 
@@ -875,7 +875,7 @@ Module ConsoleApp
         Dim i As Integer = 0
         Do While i < 100
             For Each p As System.Diagnostics.Process In processes("ES32Server")
-                If Not existing_es32servers.Contains(p) Then
+                If Not existing_es32servers.Any(Function(e) e.Id = p.Id) Then
                     Return p
                 End If
             Next

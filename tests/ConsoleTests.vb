@@ -32,6 +32,7 @@ Public Class ConsoleTests
     Private Class ConsoleRun
         Private ReadOnly process As Process
         Private ReadOnly lines As New Text.StringBuilder()
+        Private ReadOnly earlierServers As Integer() = Process.GetProcessesByName("ES32Server").Select(Function(p) p.Id).ToArray()
 
         Public Sub New(ByVal args As String)
             process = Process.Start(New ProcessStartInfo(Path.Combine(Root, "TelroroTestsConsoleApp"), args) With {
@@ -56,10 +57,10 @@ Public Class ConsoleTests
             process.StandardInput.WriteLine()
         End Sub
 
-        ''' <summary>Waits for the end, checks that no app server process is left; gives the exit code.</summary>
+        ''' <summary>Waits for the end, checks that no app server process it started is left; gives the exit code.</summary>
         Public Function Finish() As Integer
             Assert.True(process.WaitForExit(180000), Output)
-            Assert.Empty(Process.GetProcessesByName("ES32Server"))
+            Assert.Empty(Process.GetProcessesByName("ES32Server").Where(Function(p) Not earlierServers.Contains(p.Id)))
             Assert.Empty(Process.GetProcessesByName("ESSessionSrvConsole.exe"))
             process.WaitForExit()
             Return process.ExitCode
@@ -86,6 +87,18 @@ Public Class ConsoleTests
     End Sub
 
     <Fact>
+    Public Sub AnES32ServerRunningBeforeIsLeftRunning()
+        Using earlier As Process = Process.Start(Path.Combine(Root, "ES32Server"))
+            Try
+                Run("", 0)
+                Assert.False(earlier.HasExited)
+            Finally
+                earlier.Kill()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ExportWritesOneLinePerTestCase_SwitchesCaseInsensitiveAndLastOneWins()
         Run(login.ToUpperInvariant() & " /nosuchswitch x /db Nope /DB Example /Export", 0)
 
@@ -109,9 +122,11 @@ Public Class ConsoleTests
 
     <Fact>
     Public Sub UnknownListIsLoggedAndTheRunEndsNormally()
-        Dim output As String = Run(login & " /db Example /list 00000000-0000-0000-0000-000000000001", 0)
+        Dim output As String = Run(login & " /db Example /list 00000000-0000-0000-0000-000000000001 /tomail someone@example.com", 0)
 
         Assert.DoesNotContain("Executing list...", output)
+        Assert.DoesNotContain("Sending notification mails...", output)
+        Assert.Contains("Logoff succeded", output)
         Assert.Contains("List [00000000-0000-0000-0000-000000000001] was not found", ReadRoot("ES.log"))
     End Sub
 
@@ -145,7 +160,7 @@ Public Class ConsoleTests
 
     <Fact>
     Public Sub UnhandledExceptionIsLoggedStopsTheAppServerAndExits1()
-        Dim output As String = Run("/list not-a-guid /tomail a@example.com", 1)
+        Dim output As String = Run(login & " /db Example /list not-a-guid", 1)
 
         Assert.Contains("System.FormatException", output)
         Assert.Contains("System.FormatException", ReadRoot("ES.log"))
