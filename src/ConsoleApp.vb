@@ -253,7 +253,7 @@ Module ConsoleApp
                     End If
                     ' Prints total/executed/succeeded/failed (seconds), e.g. 10 items with 3
                     ' done and 1 failed in 4.5 s gives "10/3/2/1 (4.5)".
-                    Console.WriteLine(String.Format("{0}/{1}/{2}/{3} ({4})", New Object() {numToExecute, numOfExecuted, numOfSucceded, numOfExecuted - numOfSucceded, testCaseDurationCounter.DurationInSeconds}))
+                    Console.WriteLine(String.Format("{0}/{1}/{2}/{3} ({4})", numToExecute, numOfExecuted, numOfSucceded, numOfExecuted - numOfSucceded, testCaseDurationCounter.DurationInSeconds))
 
                     Dim listGID As Guid = CType(m.GetBody()("listGID"), Guid)
                     ' The list is read again for every item to map the list item to its test
@@ -323,7 +323,7 @@ Module ConsoleApp
         If (TypeOf e.ExceptionObject Is Exception) Then
             ESDiagnostics.ESLog.LogException(CType(e.ExceptionObject, Exception))
         Else
-            ESDiagnostics.ESLog.LogError((e.ExceptionObject.ToString()))
+            ESDiagnostics.ESLog.LogError(e.ExceptionObject.ToString())
         End If
 
         ' The app server is stopped before exiting with code 1, so a failed run does not leave
@@ -367,43 +367,43 @@ Module ConsoleApp
                 ' repeated switch replaces the earlier one. Only each switch's first parameter
                 ' is used later.
                 Select Case [option].Command.ToLower
-                    Case CStr("debug")
+                    Case "debug"
                         debugOption = [option]
-                    Case CStr("srv")
+                    Case "srv"
                         srvOption = [option]
-                    Case CStr("uid")
+                    Case "uid"
                         uidOption = [option]
-                    Case CStr("pwd")
+                    Case "pwd"
                         pwdOption = [option]
-                    Case CStr("auth")
+                    Case "auth"
                         authOption = [option]
-                    Case CStr("db")
+                    Case "db"
                         dbOption = [option]
-                    Case CStr("dbpath")
+                    Case "dbpath"
                         dbpathOption = [option]
-                    Case CStr("bu")
+                    Case "bu"
                         buOption = [option]
-                    Case CStr("essrv")
+                    Case "essrv"
                         essrvOption = [option]
-                    Case CStr("esport")
+                    Case "esport"
                         esportOption = [option]
-                    Case CStr("esdb")
+                    Case "esdb"
                         esdbOption = [option]
-                    Case CStr("esuid")
+                    Case "esuid"
                         esuidOption = [option]
-                    Case CStr("espwd")
+                    Case "espwd"
                         espwdOption = [option]
-                    Case CStr("escompany")
+                    Case "escompany"
                         escompanyOption = [option]
-                    Case CStr("esbranch")
+                    Case "esbranch"
                         esbranchOption = [option]
-                    Case CStr("frommail")
+                    Case "frommail"
                         frommailOption = [option]
-                    Case CStr("tomail")
+                    Case "tomail"
                         tomailOption = [option]
-                    Case CStr("list")
+                    Case "list"
                         listOption = [option]
-                    Case CStr("export")
+                    Case "export"
                         exportOption = [option]
                 End Select
             Next [option]
@@ -568,10 +568,10 @@ Module ConsoleApp
 
         session = GetCreateSessionThroughCOMWrapper(
                                                     essrvOption.Parameters(0),
-                                                    CStr(If(esportOption IsNot Nothing, esportOption.Parameters(0), String.Empty)),
+                                                    If(esportOption IsNot Nothing, esportOption.Parameters(0), String.Empty),
                                                     esuidOption.Parameters(0),
                                                     espwdOption.Parameters(0),
-                                                    CStr(If(esdbOption IsNot Nothing, esdbOption.Parameters(0), dbOption.Parameters(0))),
+                                                    If(esdbOption IsNot Nothing, esdbOption.Parameters(0), dbOption.Parameters(0)),
                                                     escompanyOption.Parameters(0),
                                                     esbranchOption.Parameters(0),
                                                     DateTime.Now
@@ -727,10 +727,10 @@ Module ConsoleApp
 
         headlessEngine.ExecuteList(session, listGID, Nothing)
         If (TypeOf attachedListObserver Is RunListObserver) Then
-            listExceptions = CType(attachedListObserver, RunListObserver).ListExceptions
+            listExceptions = attachedListObserver.ListExceptions
             ' InstrumentationData is read once here, after ExecuteList returns, so it holds
             ' every value recorded during the run.
-            instrumentationResultsDataSet = CType(attachedListObserver, RunListObserver).InstrumentationData
+            instrumentationResultsDataSet = attachedListObserver.InstrumentationData
         End If
 
         Console.WriteLine("List executed")
