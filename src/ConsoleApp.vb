@@ -262,19 +262,19 @@ Module ConsoleApp
                     Dim list As Lists.ListsRow = listDataSet._Lists.FindByGID(listGID)
 
                     If (list IsNot Nothing) Then
-                        Dim listItemToRemove As Lists.ListItemsRow = Nothing
+                        Dim listItemRow As Lists.ListItemsRow = Nothing
                         For Each item As Lists.ListItemsRow In list.GetListItemsRows
                             If (item.GID.Equals(listItemGID)) Then
-                                listItemToRemove = item
+                                listItemRow = item
                                 Exit For
                             End If
                         Next item
 
-                        If (listItemToRemove IsNot Nothing) Then
+                        If (listItemRow IsNot Nothing) Then
                             ' The duration is stored against the item's test case GID, not the
                             ' list item GID, and InstrumentationData later reads it back by
                             ' that GID.
-                            testCasesAdmin.AddCounterValue(Me.instrumentationSetGID, listItemToRemove.fTestCaseGID, Me.testCaseDurationCounter.DurationInSeconds)
+                            testCasesAdmin.AddCounterValue(Me.instrumentationSetGID, listItemRow.fTestCaseGID, Me.testCaseDurationCounter.DurationInSeconds)
                         End If
                     End If
 
