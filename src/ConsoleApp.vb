@@ -103,8 +103,6 @@ Module ConsoleApp
     Private Class RunListObserver
         Implements Framework.Platform.DevPatterns.Observer.IObserver(Of MessagingSystems.IMessage(Of String, IDictionary(Of String, Object), Object))
         Private _session As ESSession = Nothing
-        Private observersList As IList(Of Framework.Platform.DevPatterns.Observer.IObserver(Of MessagingSystems.IMessage(Of String, IDictionary(Of String, Object), Object))) = _
-                         New List(Of Framework.Platform.DevPatterns.Observer.IObserver(Of MessagingSystems.IMessage(Of String, IDictionary(Of String, Object), Object)))
         Private _runListSubject As Framework.Platform.DevPatterns.Observer.ISubject(Of MessagingSystems.IMessage(Of String, IDictionary(Of String, Object), Object))
         Private _listExceptions As ArrayList = Nothing
 
@@ -684,10 +682,6 @@ Module ConsoleApp
         Dim listsRow As Lists.ListsRow = list._Lists.FindByGID(listGID)
         If (listsRow Is Nothing) Then
             ESDiagnostics.ESLog.LogError(String.Format("List [{0}] was not found", listGID))
-            Exit Sub
-        End If
-
-        If (listsRow Is Nothing) Then
             Exit Sub
         End If
 
